@@ -46,6 +46,7 @@ Partial Class PharmacyStore_Stockmediware
             Else
                 outletcode = ""
             End If
+            InveDecimal = CInt(New PharmacyStoreBLL().GetInventorySettingsForHospital().Rows(0)("HON_INVENTORYDECIMAL"))
             LoadDetails(hidSlno.Value, hidrefno.Value)
 
             'Checking  application setting
@@ -100,7 +101,7 @@ Partial Class PharmacyStore_Stockmediware
                 divRpt.Visible = False
                 divRightDetails.Visible = False
                 infodiv.Visible = True
-                _genFn.RunScript(Me, "CheckBoxValueCheckedCheck() $('input[id*=btnSave]').attr('disabled','disabled')", True)
+                _genFn.RunScript(Me, "CheckBoxValueCheckedCheck(); $('input[id*=btnSave]').attr('disabled','disabled')", True)
             End If
 
             Dim Dt As DataTable = New PharmacyStoreBLL().GetInventorySettingsForHospital()

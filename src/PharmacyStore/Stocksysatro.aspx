@@ -1,4 +1,4 @@
-<%@ Page Language="VB" AutoEventWireup="false" CodeFile="Stocksysatro.aspx.vb" Inherits="PharmacyStore_Stocksysatro" EnableEventValidation="false" %>
+<%@ Page Language="VB" AutoEventWireup="false" Inherits="PharmacyStore_Stockmediware" EnableEventValidation="false" %>
 
 <!DOCTYPE html>
 <html xmlns="http://www.w3.org/1999/xhtml">
@@ -12,6 +12,7 @@
     <link href="../jqueryui/css/cupertino/jquery-ui-1.10.0.custom.css" rel="stylesheet" />
     <link href="../CSS/jquery-DT-pagination.css" rel="stylesheet" type="text/css" />
     <link href="../jqueryui/css/cupertino/jquery-ui-1.10.0.custom.css" rel="stylesheet" />
+    <script type="text/javascript" src="../jqueryui/js/jquery.min.js"></script>
     <script type="text/javascript" src="../jqueryui/js/idle-timer.min.js"></script>
     <script type="text/javascript" src="../jqueryui/js/date.js"></script>
     <link href="../CSS/bluestyle.css" rel="stylesheet" type="text/css" />
