@@ -16,19 +16,19 @@ Namespace Cylaza.Mediware.CAS.Domain
         End Function
 
         Public Function GetOutletstock(ByVal outletCode As String) As String
-            Return Scalar("SELECT OUC_STOCK FROM OUTLET WHERE OU_CODE = @p0", Unquote(outletCode))
+            Return Scalar("SELECT OUC_STOCK FROM OUTLET WHERE OU_CODE = @p0", outletCode)
         End Function
 
         ' The number the store counter's next store return takes.
         Public Function GetStoreRetNumber(ByVal storeCounter As String) As String
-            Return Scalar("SELECT IFNULL(MAX(SMN_NO), 0) + 1 FROM STORE_RETURN_MST WHERE ST_CODE = @p0", Unquote(storeCounter))
+            Return Scalar("SELECT IFNULL(MAX(SMN_NO), 0) + 1 FROM STORE_RETURN_MST WHERE ST_CODE = @p0", storeCounter)
         End Function
 
         ' The canteen returns waiting to be received; given an item code, only those that hold that item.
         Public Function GetStoreReturn_mediware(ByVal itemCode As String) As DataTable
             Return Query("SELECT INVCFIN_YEAR, INVNREF_NO, INVDREF_DATE, CRETURN_BY, INVNVALUE FROM CANTEEN_RETURN r WHERE INVCRECEIVED = 'N'" +
                          " AND (@p0 = '' OR EXISTS (SELECT 1 FROM CANTEEN_RETURN_DET d WHERE d.INVCFIN_YEAR = r.INVCFIN_YEAR" +
-                         " AND d.INVNREF_NO = r.INVNREF_NO AND d.CMEDI_ITEMCODE = @p0)) ORDER BY INVDREF_DATE, INVNREF_NO", Unquote(itemCode))
+                         " AND d.INVNREF_NO = r.INVNREF_NO AND d.CMEDI_ITEMCODE = @p0)) ORDER BY INVDREF_DATE, INVNREF_NO", itemCode)
         End Function
 
         ' The item lines of the returns of the given financial years and numbers, each list quoted: 'a','b'.
@@ -46,7 +46,7 @@ Namespace Cylaza.Mediware.CAS.Domain
                 " p.ITC_SLNO, p.PDN_BARCODE, p.SIC_CANCEL FROM PURCHASE_LINE p JOIN ITEM i ON i.ITC_CODE = p.ITC_CODE" +
                 " LEFT JOIN CATEGORY c ON c.MCC_CODE = i.MCC_CODE LEFT JOIN SUPPLIER s ON s.SU_CODE = p.SU_CODE LEFT JOIN TAX t ON t.TX_CODE = i.TX_CODE" +
                 " WHERE p.ITC_CODE = @p0 AND p.SIC_SLNO = @p1 AND p.ITC_DOCTYPE = @p2 AND p.ITC_DOCNO = @p3 AND p.ITC_SLNO = @p4",
-                Unquote(itemCode), Unquote(sicSlNo), Unquote(docType), Unquote(docNo), Unquote(itcSlNo))
+                itemCode, sicSlNo, docType, docNo, itcSlNo)
             Return If(dt.Rows.Count > 0, dt, Nothing)
         End Function
 
