@@ -47,6 +47,7 @@ Partial Class PharmacyStore_Stockmediware
                 outletcode = ""
             End If
             InveDecimal = CInt(New PharmacyStoreBLL().GetInventorySettingsForHospital().Rows(0)("HON_INVENTORYDECIMAL"))
+            ADecimal = CInt(New PharmacyStoreBLL().GetInventorySettingsForHospital().Rows(0)("HON_AMOUNTDECIMAL"))
             LoadDetails(hidSlno.Value, hidrefno.Value)
 
             'Checking  application setting
@@ -233,7 +234,7 @@ Partial Class PharmacyStore_Stockmediware
 
         hdrMrp = New TableCell
         hdrMrp.Style.Add("width", "10%")
-        hdrQty.Style.Add("text-align", "center")
+        hdrMrp.Style.Add("text-align", "center")
         hdrMrp.Text = "<b>MRP</b>"
         HeaderRow.Controls.Add(hdrMrp)
 
@@ -507,7 +508,7 @@ Partial Class PharmacyStore_Stockmediware
                                 'itemdescription
                                 hiditemdesc = New HtmlInputHidden()
                                 hiditemdesc.ID = "hiditemname" + CStr(CellI) + "_" + "0"
-                                hiditemdesc.Value = dtItem.Rows(0).Item("ITC_DESC").ToString().Trim
+                                hiditemdesc.Value = If(IsNothing(dtItem), "", dtItem.Rows(0).Item("ITC_DESC").ToString().Trim)
                                 cmthfrdrdId.Controls.Add(hiditemdesc)
 
                                 'docno
@@ -523,7 +524,7 @@ Partial Class PharmacyStore_Stockmediware
 
                                 hidItemmrp = New HtmlInputHidden()
                                 hidItemmrp.ID = "hiditemmrp" + CStr(CellI) + "_" + "0"
-                                hidItemmrp.Value = Math.Round(dtItem.Rows(0).Item("ITN_MRP"), InveDecimal)
+                                hidItemmrp.Value = If(IsNothing(dtItem), "", Math.Round(dtItem.Rows(0).Item("ITN_MRP"), InveDecimal))
                                 cmthfrdrdId.Controls.Add(hidItemmrp)
 
                                 hiditddocdt = New HtmlInputHidden()
@@ -633,7 +634,7 @@ Partial Class PharmacyStore_Stockmediware
                         results = DtData.Select("INVNREF_NO = " + slnoStr + " ").CopyToDataTable()
                         Dim DtAmount As Double
                         DtAmount = Val(ViewState("TotalCount"))
-                        Dim totvalue As Integer = 0
+                        Dim totvalue As Double = 0
                         For s As Integer = 0 To tblData.Rows.Count - 1
                             If (IsNothing(tblData.Rows(s).Attributes("shead")) = False) Then
                                 Dim RowCnt As Integer
@@ -647,6 +648,10 @@ Partial Class PharmacyStore_Stockmediware
                                 Dim rowRefNo As Integer = Val(CType(tblData.FindControl("hidrefnum" + CType(cnt, String) + "_" + "0"), HtmlInputHidden).Value)
                                 If IsNothing(ititcode) = False Then
                                     If (Val(rowRefNo)) = (Val(refnum)) Then
+                                        If IsNothing(tblData.FindControl("hiditem_prate" + CStr(cnt) + "_" + "0")) Then
+                                            _genFn.RunScript(Me, "ShowError('Warning','No Item Found');", False)
+                                            Exit Sub
+                                        End If
 
                                         Dim retMstDet As New StoreReturnDetMEDDTO
 
@@ -704,7 +709,7 @@ Partial Class PharmacyStore_Stockmediware
                                             _genFn.ConvertToDate(CType(tblData.FindControl("hiditem_expdate" + CStr(cnt) + "_" + "0"), HtmlInputHidden).Value, .ExpDate, "dd/MM/yyyy")
 
                                             .MultiHospitalCode = Session("HoCode")
-                                            totvalue = CInt(totvalue + tprice)
+                                            totvalue = totvalue + tprice
                                             retDet.Amounttot = CDec(FormatNumber(totvalue, ADecimal, TriState.UseDefault, TriState.UseDefault, TriState.True))
                                             retDets.Add(retMstDet)
 

@@ -55,6 +55,13 @@ Public Class StockReturnPageTests
         Assert.Contains("|Paracetamol 500mg|Tablets|B2301|Medline Distributors|30/06/2028|20|2.45", cells)
         Assert.Contains("|Cough Syrup 100ml|Syrups|S775|Care Pharma Agencies|31/08/2027|2|85.75", cells)
         Assert.DoesNotContain("Cetirizine", cells)
+
+        ' An item line whose purchase line is not found shows blank item cells; Save then stores nothing.
+        Sqlite("DELETE FROM PURCHASE_LINE WHERE ITC_CODE = 'IT002'")
+        html = ShowItems(SignIn(), "101")
+        Assert.Contains("|2|||S775||31/08/2027|2|", String.Join("|", Regex.Matches(html, "<td[^>]*>([^<]*)</td>").Select(Function(m) m.Groups(1).Value)))
+        Assert.Contains("ShowError('Warning','No Item Found');", Save(html, "101"))
+        Assert.Equal("1", Sqlite("SELECT COUNT(*) FROM STORE_RETURN_MST"))
     End Sub
 
     <Fact>
@@ -62,7 +69,7 @@ Public Class StockReturnPageTests
         Dim html As String = Save(ShowItems(SignIn(), "101", "103"), "101", "103")
         Assert.Contains("ShowError('info','Data Saved Successfully !');", html)
         Assert.Equal({"102"}, Returns(html))
-        Assert.Equal("101|8|162|2" + vbLf + "103|8|49|2", Sqlite("SELECT m.INVNREF_NO, m.SMN_NO, m.SMN_AMOUNT, COUNT(*) FROM STORE_RETURN_MST m" +
+        Assert.Equal("101|8|161.8|37,124.8" + vbLf + "103|8|49.5|18.5,31", Sqlite("SELECT m.INVNREF_NO, m.SMN_NO, m.SMN_AMOUNT, GROUP_CONCAT(d.AMOUNT) FROM STORE_RETURN_MST m" +
             " JOIN STORE_RETURN_DET d ON d.ST_CODE = m.ST_CODE AND d.SMN_NO = m.SMN_NO AND d.INVNREF_NO = m.INVNREF_NO GROUP BY m.INVNREF_NO"))
         Assert.Equal("ST01|8|103|IT003|C118|10|3.1|31|4.6|2028-01-31 00:00:00|PI|5002|2026-10-02 00:00:00|1|S01|5", Sqlite("SELECT ST_CODE, SMN_NO," +
             " INVNREF_NO, ITC_CODE, BATCH_NO, QTY, PRATE, AMOUNT, MRP, EXPIRY_DATE, DOC_TYPE, DOC_NO, DOC_DATE, SIC_SLNO, SU_CODE, TXN_SALPER FROM STORE_RETURN_DET WHERE ITC_CODE = 'IT003'"))

@@ -12,7 +12,7 @@ Namespace Cylaza.Mediware.CAS.Domain
         End Function
 
         Public Function GetInventorySettingsForHospital() As DataTable
-            Return Query("SELECT HON_INVENTORYDECIMAL FROM HOSPITAL_SETTINGS")
+            Return Query("SELECT HON_INVENTORYDECIMAL, HON_AMOUNTDECIMAL FROM HOSPITAL_SETTINGS")
         End Function
 
         Public Function GetOutletstock(ByVal outletCode As String) As String
