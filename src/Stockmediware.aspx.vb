@@ -46,8 +46,9 @@ Partial Class PharmacyStore_Stockmediware
             Else
                 outletcode = ""
             End If
-            InveDecimal = CInt(New PharmacyStoreBLL().GetInventorySettingsForHospital().Rows(0)("HON_INVENTORYDECIMAL"))
-            ADecimal = CInt(New PharmacyStoreBLL().GetInventorySettingsForHospital().Rows(0)("HON_AMOUNTDECIMAL"))
+            Dt = New PharmacyStoreBLL().GetInventorySettingsForHospital()
+            InveDecimal = CInt(Dt.Rows(0)("HON_INVENTORYDECIMAL"))
+            ADecimal = CInt(Dt.Rows(0)("HON_AMOUNTDECIMAL"))
             LoadDetails(hidSlno.Value, hidrefno.Value)
 
             'Checking  application setting
