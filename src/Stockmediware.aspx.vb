@@ -39,8 +39,7 @@ Partial Class PharmacyStore_Stockmediware
                 FillRepeaterAndDetails()
             End If
 
-            Dim Dt As New DataTable
-            Dt = New Cylaza.Mediware.CAS.Domain.PharmacyStoreBLL().GetCanteenOutletCode()
+            Dim Dt As DataTable = New Cylaza.Mediware.CAS.Domain.PharmacyStoreBLL().GetCanteenOutletCode()
             If Dt.Rows.Count > 0 Then
                 outletcode = Dt.Rows(0)("HOC_CANTEENISSUEOUTLET").ToString()
             Else
@@ -57,15 +56,13 @@ Partial Class PharmacyStore_Stockmediware
             _genFn.RunScript(Me, "$('#divReturnList').hide();", True)
 
         Catch ex As Exception
-            Dim objPharmacyBLL As New GenFunction
-            objPharmacyBLL.AddToLogFile("Method : " + System.Reflection.MethodInfo.GetCurrentMethod().Name + " , " + "Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl, ex, "", "")
+            _genFn.AddToLogFile("Method : " + System.Reflection.MethodInfo.GetCurrentMethod().Name + " , " + "Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl, ex, "", "")
         End Try
 
     End Sub
 
     Public Sub CheckPraram()
         Dim CentralStoreReturn As String = ""
-        Dim PharmacyBLL As New PharmacyStoreBLL
         CentralStoreReturn = If(New SettingsBLL().GetHospitalSettings().CentralStore = True, "Y", "N")
         If CentralStoreReturn = "Y" Then
             _genFn.RunScript(Me, "$('.checkParam').show();", True)
@@ -87,8 +84,7 @@ Partial Class PharmacyStore_Stockmediware
 
     Private Sub FillRepeaterAndDetails()
         Try
-            Dim dtRet As New DataTable
-            dtRet = objBLL.GetStoreReturn_mediware(hdnItemcode.Value.Trim)
+            Dim dtRet As DataTable = objBLL.GetStoreReturn_mediware(hdnItemcode.Value.Trim)
 
             'Bind repeater
             If dtRet.Rows.Count > 0 Then
@@ -113,7 +109,6 @@ Partial Class PharmacyStore_Stockmediware
             _genFn.AddToLogFile("Method Name : " + System.Reflection.MethodInfo.GetCurrentMethod().Name + ", " + "Exception Name: " + ex.Message + " " + _
                                 "Exception Source : " + ex.Source + "", Nothing, "", "")
             _genFn.RunScript(Me, "ShowError('Error','Failed to load List !');", True)
-        Finally
         End Try
         CheckPraram()
 
@@ -129,7 +124,7 @@ Partial Class PharmacyStore_Stockmediware
         Dim SlNo As String = ""
         Dim refNo As String = ""
         Dim ADecimalval As String = ""
-        Dim sTrim As Char() = {CChar(",")}
+        Dim sTrim As Char() = {","c}
         For i = 0 To rptReturns.Items.Count - 1 Step 1
             With rptReturns
                 If CType((.Items(i).FindControl("chkItems")), HtmlInputCheckBox).Checked Then
@@ -179,8 +174,8 @@ Partial Class PharmacyStore_Stockmediware
         Dim chka As HtmlInputCheckBox
         Dim HTmlTabl As New Table
         plhreturns.Controls.Clear()
-        HTmlTabl.CellPadding = CInt("5")
-        HTmlTabl.CellSpacing = CInt("0")
+        HTmlTabl.CellPadding = 5
+        HTmlTabl.CellSpacing = 0
         HTmlTabl.Attributes.Add("class", "RulledTable CommonTable")
         HTmlTabl.ID = "tblMasterItems"
         HTmlTabl.Style.Add("margin-bottom", "25px")
@@ -248,7 +243,7 @@ Partial Class PharmacyStore_Stockmediware
         Dim dtHeader As DataTable
         Dim dvheader As DataView
         Dim CellI As Integer
-        Dim dr As Object
+        Dim dr As DataRow()
         Dim HtmlRight As TableCell
         Dim HtmlRo As TableRow
         Dim dtItem As DataTable
@@ -581,8 +576,7 @@ Partial Class PharmacyStore_Stockmediware
         Dim refnum As String = ""
         Dim totvalue1 As String = ""
 
-        Dim slnoStr As String = ""
-        Dim Data As New Object
+        Dim Data As Boolean
 
         If outletcode = "" Then
             _genFn.RunScript(Me, "ShowError('info','Canteen Issue/Return Outlet not set');", True)
@@ -592,13 +586,12 @@ Partial Class PharmacyStore_Stockmediware
 
         Dim Ocstock As String = New Cylaza.Mediware.CAS.Domain.PharmacyStoreBLL().GetOutletstock(outletcode)
         For i As Int32 = 0 To rptReturns.Items.Count - 1 Step 1
-            Dim checkbox1 As New HtmlInputCheckBox
-            checkbox1 = CType((rptReturns.Items(i).FindControl("chkItems")), HtmlInputCheckBox)
+            Dim checkbox1 As HtmlInputCheckBox = CType((rptReturns.Items(i).FindControl("chkItems")), HtmlInputCheckBox)
             If Not IsNothing(checkbox1) Then
                 If checkbox1.Checked Then
                     Dim retDet As New Cylaza.Mediware.CAS.Core.StoreReturnMedMasterDTO
                     Dim cnt As Integer = 0
-                    If CType((rptReturns.Items(i).FindControl("chkItems")), HtmlInputCheckBox).Checked Then
+                    If checkbox1.Checked Then
                         slno = "'" + (CType((rptReturns.Items(i).FindControl("hidSlno")), HtmlInputHidden)).Value + "'"
                         refnum = " " + (CType((rptReturns.Items(i).FindControl("hidrefno")), HtmlInputHidden)).Value + ""
                         totvalue1 = "'" + (CType((rptReturns.Items(i).FindControl("hidADecimalval")), HtmlInputHidden)).Value + "'"
@@ -607,7 +600,6 @@ Partial Class PharmacyStore_Stockmediware
                     With retDet
                         .refnum = refnum
                         .finyear = slno
-                        slnoStr = refnum
                         .Totamount = totvalue1
                         .OuCode = outletcode
                         .RetBy = "CMS"
@@ -615,40 +607,28 @@ Partial Class PharmacyStore_Stockmediware
                         .RecBy = Session("UserCode")
                         .SmcFinYr = New SettingsBLL().GetFinancialYear(Date.Now.Date)
 
-                        Dim result1 As String
-                        result1 = New PharmacyStoreBLL().GetStoreRetNumber(Session("StoreCounter").ToString())
-                        .SmNo = result1
-                        .SmcFinYr = New SettingsBLL().GetFinancialYear(Date.Now.Date)
+                        .SmNo = New PharmacyStoreBLL().GetStoreRetNumber(Session("StoreCounter").ToString())
                         .SmcType = "S"
-                        .OuCode = outletcode
                         .StCode = CStr(Session("StoreCounter"))
                         .MultiHospitalCode = Session("HoCode")
                         .SmcMark = "Y"
                         .ouc_stock = Ocstock
                         .StoremstDetMed = retMst
-                        Dim tblData As New Table
-                        tblData = CType(plhreturns.FindControl("tblMasterItems"), Table)
+                        Dim tblData As Table = CType(plhreturns.FindControl("tblMasterItems"), Table)
 
                         Dim retDets As New List(Of Cylaza.Mediware.CAS.Core.StoreReturnDetMEDDTO)
                         Dim DtData As DataTable = ViewState("HeaderTable")
-                        Dim results As New DataTable
-                        results = DtData.Select("INVNREF_NO = " + slnoStr + " ").CopyToDataTable()
-                        Dim DtAmount As Double
-                        DtAmount = Val(ViewState("TotalCount"))
+                        Dim results As DataTable = DtData.Select("INVNREF_NO = " + refnum + " ").CopyToDataTable()
                         Dim totvalue As Double = 0
                         For s As Integer = 0 To tblData.Rows.Count - 1
-                            If (IsNothing(tblData.Rows(s).Attributes("shead")) = False) Then
-                                Dim RowCnt As Integer
-                                RowCnt = 1
-                            Else
+                            If IsNothing(tblData.Rows(s).Attributes("shead")) Then
 
                                 cnt = cnt + 1
 
-                                Dim hidcode As String = CType(tblData.FindControl("hiditcode" + CType(cnt, String) + "_" + "0"), HtmlInputHidden).ID
                                 Dim ititcode As String = CType(tblData.FindControl("hiditcode" + CType(cnt, String) + "_" + "0"), HtmlInputHidden).Value
                                 Dim rowRefNo As Integer = Val(CType(tblData.FindControl("hidrefnum" + CType(cnt, String) + "_" + "0"), HtmlInputHidden).Value)
                                 If IsNothing(ititcode) = False Then
-                                    If (Val(rowRefNo)) = (Val(refnum)) Then
+                                    If rowRefNo = Val(refnum) Then
                                         If IsNothing(tblData.FindControl("hiditem_prate" + CStr(cnt) + "_" + "0")) Then
                                             _genFn.RunScript(Me, "ShowError('Warning','No Item Found');", False)
                                             Exit Sub
@@ -659,7 +639,6 @@ Partial Class PharmacyStore_Stockmediware
                                         With retMstDet
                                             .ItCode = CType(tblData.FindControl("hiditcode" + CStr(cnt) + "_" + "0"), HtmlInputHidden).Value
                                             .Batchno = CType(tblData.FindControl("hidbatchno" + CStr(cnt) + "_" + "0"), HtmlInputHidden).Value
-                                            .Qty = Val(CType(tblData.FindControl("hidqty" + CStr(cnt) + "_" + "0"), HtmlInputHidden).Value)
                                             .DocNo = CType(tblData.FindControl("hiditcdocno" + CStr(cnt) + "_" + "0"), HtmlInputHidden).Value
 
                                             _genFn.ConvertToDate(CType(tblData.FindControl("hiditem_docdate" + CStr(cnt) + "_" + "0"), HtmlInputHidden).Value, .DocDate, "dd/MM/yyyy")
@@ -669,11 +648,7 @@ Partial Class PharmacyStore_Stockmediware
 
                                             .Qty = CDec(CType(tblData.FindControl("hidqty" + CStr(cnt) + "_" + "0"), HtmlInputHidden).Value)
 
-                                            Dim Amount As HtmlInputHidden = CType(tblData.FindControl("hiditem_prate" + CStr(cnt) + "_" + "0"), HtmlInputHidden)
-                                            Dim Qty As HtmlInputHidden = CType(tblData.FindControl("hidqty" + CStr(cnt) + "_" + "0"), HtmlInputHidden)
-                                            Dim amount1 As String = Amount.Value
-                                            Dim qty1 As String = Qty.Value
-                                            tprice = CDbl(amount1) * CDbl(qty1)
+                                            tprice = CDbl(CType(tblData.FindControl("hiditem_prate" + CStr(cnt) + "_" + "0"), HtmlInputHidden).Value) * CDbl(CType(tblData.FindControl("hidqty" + CStr(cnt) + "_" + "0"), HtmlInputHidden).Value)
 
                                             .Amount = CDec(FormatNumber(tprice, ADecimal, TriState.UseDefault, TriState.UseDefault, TriState.True))
 
