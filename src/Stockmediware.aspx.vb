@@ -255,8 +255,8 @@ Partial Class PharmacyStore_Stockmediware
         Dim docdate As String
         Dim cmedirow As TableRow
         Dim cmte, cmti, cmtb, cmte1, cmtd As TableCell
-        Dim cmthfrdrdId As TableCell
-        Dim hidtaxcode2, hidItemPrate, hidItemexpdate, hidItemtype, hidItemOrgMrp, hidItemdocdate, hidItemactMrp, hidItemMRPtype As HtmlInputHidden
+        Dim cmtHidden As TableCell
+        Dim hidsucode, hidItemPrate, hidItemexpdate, hidItemtype, hidItemOrgMrp, hidItemdocdate, hidItemactMrp, hidItemMRPtype As HtmlInputHidden
         Dim hidItemstrip, hidItemslno, hidItempack, hidtaxcode, hidstockable, hidbatchrqd, hidsiccancel, hidbarcode, hidsaleper As HtmlInputHidden
         Dim hidItemfy, hidItemcode, hiditemdesc, hiditcdocno, hidsicslno, hidItemmrp, hiditddocdt, hidbatchno, hidItembqty, hidRefnum, hidItemdocType As HtmlInputHidden
 
@@ -395,160 +395,160 @@ Partial Class PharmacyStore_Stockmediware
                                 End If
 
 
-                                cmthfrdrdId = New TableCell()
-                                cmthfrdrdId.Style.Add("width", "4%")
+                                cmtHidden = New TableCell()
+                                cmtHidden.Style.Add("width", "4%")
 
                                 If Not IsNothing(dtItem) Then
 
                                     'Supplier code
-                                    hidtaxcode2 = New HtmlInputHidden()
-                                    hidtaxcode2.ID = "hidsucode" + CStr(CellI) + "_" + "0"
-                                    hidtaxcode2.Value = dtItem.Rows(0).Item("SU_CODE").ToString().Trim
-                                    cmthfrdrdId.Controls.Add(hidtaxcode2)
+                                    hidsucode = New HtmlInputHidden()
+                                    hidsucode.ID = "hidsucode" + CStr(CellI) + "_" + "0"
+                                    hidsucode.Value = dtItem.Rows(0).Item("SU_CODE").ToString().Trim
+                                    cmtHidden.Controls.Add(hidsucode)
 
                                     hidItemPrate = New HtmlInputHidden()
                                     hidItemPrate.ID = "hiditem_prate" + CStr(CellI) + "_" + "0"
                                     hidItemPrate.Value = Math.Round(dtItem.Rows(0).Item("itn_prate"), InveDecimal)
-                                    cmthfrdrdId.Controls.Add(hidItemPrate)
+                                    cmtHidden.Controls.Add(hidItemPrate)
 
                                     hidItemexpdate = New HtmlInputHidden()
                                     hidItemexpdate.ID = "hiditem_expdate" + CStr(CellI) + "_" + "0"
                                     hidItemexpdate.Value = _genFn.GetDateString(newDr("EXPIRY_DATE"), "dd/MM/yyyy")
-                                    cmthfrdrdId.Controls.Add(hidItemexpdate)
+                                    cmtHidden.Controls.Add(hidItemexpdate)
 
                                     hidItemtype = New HtmlInputHidden()
                                     hidItemtype.ID = "hiditem_purtype" + CStr(CellI) + "_" + "0"
                                     hidItemtype.Value = dtItem.Rows(0).Item("ITC_PURTYPE").ToString().Trim
-                                    cmthfrdrdId.Controls.Add(hidItemtype)
+                                    cmtHidden.Controls.Add(hidItemtype)
 
                                     hidItemOrgMrp = New HtmlInputHidden()
                                     hidItemOrgMrp.ID = "hiditem_orginalmrp" + CStr(CellI) + "_" + "0"
                                     hidItemOrgMrp.Value = dtItem.Rows(0).Item("ITN_ORIGINALMRP").ToString().Trim
-                                    cmthfrdrdId.Controls.Add(hidItemOrgMrp)
+                                    cmtHidden.Controls.Add(hidItemOrgMrp)
 
                                     hidItemdocdate = New HtmlInputHidden()
                                     hidItemdocdate.ID = "hiditem_docdate" + CStr(CellI) + "_" + "0"
                                     hidItemdocdate.Value = _genFn.GetDateString(dtItem.Rows(0).Item("itd_docdt").ToString().Trim, "dd/MM/yyyy")
-                                    cmthfrdrdId.Controls.Add(hidItemdocdate)
+                                    cmtHidden.Controls.Add(hidItemdocdate)
 
                                     hidItemactMrp = New HtmlInputHidden()
                                     hidItemactMrp.ID = "hiditem_actualmrp" + CStr(CellI) + "_" + "0"
                                     hidItemactMrp.Value = dtItem.Rows(0).Item("ITN_MRP").ToString().Trim
-                                    cmthfrdrdId.Controls.Add(hidItemactMrp)
+                                    cmtHidden.Controls.Add(hidItemactMrp)
 
                                     hidItemMRPtype = New HtmlInputHidden()
                                     hidItemMRPtype.ID = "hiditemrptype" + CStr(CellI) + "_" + "0"
                                     hidItemMRPtype.Value = dtItem.Rows(0).Item("ITC_MRPTYPE").ToString().Trim
-                                    cmthfrdrdId.Controls.Add(hidItemMRPtype)
+                                    cmtHidden.Controls.Add(hidItemMRPtype)
 
                                     hidItemstrip = New HtmlInputHidden()
                                     hidItemstrip.ID = "hiditm_strip" + CStr(CellI) + "_" + "0"
                                     hidItemstrip.Value = dtItem.Rows(0).Item("ITN_STRIP").ToString().Trim
-                                    cmthfrdrdId.Controls.Add(hidItemstrip)
+                                    cmtHidden.Controls.Add(hidItemstrip)
 
 
                                     hidItemslno = New HtmlInputHidden()
                                     hidItemslno.ID = "hiditc_slno" + CStr(CellI) + "_" + "0"
                                     hidItemslno.Value = dtItem.Rows(0).Item("ITC_SLNO").ToString().Trim
-                                    cmthfrdrdId.Controls.Add(hidItemslno)
+                                    cmtHidden.Controls.Add(hidItemslno)
 
                                     hidItempack = New HtmlInputHidden()
                                     hidItempack.ID = "hiditm_pack" + CStr(CellI) + "_" + "0"
                                     hidItempack.Value = dtItem.Rows(0).Item("ITN_PACK").ToString().Trim
-                                    cmthfrdrdId.Controls.Add(hidItempack)
+                                    cmtHidden.Controls.Add(hidItempack)
                                     'Tax Code
 
                                     hidtaxcode = New HtmlInputHidden()
                                     hidtaxcode.ID = "hidtaxcode" + CStr(CellI) + "_" + "0"
                                     hidtaxcode.Value = dtItem.Rows(0).Item("TX_CODE").ToString().Trim
-                                    cmthfrdrdId.Controls.Add(hidtaxcode)
+                                    cmtHidden.Controls.Add(hidtaxcode)
 
                                     hidstockable = New HtmlInputHidden()
                                     hidstockable.ID = "hidstockable" + CStr(CellI) + "_" + "0"
                                     hidstockable.Value = dtItem.Rows(0).Item("MCC_STOCKABLE").ToString().Trim
-                                    cmthfrdrdId.Controls.Add(hidstockable)
+                                    cmtHidden.Controls.Add(hidstockable)
 
                                     hidbatchrqd = New HtmlInputHidden()
                                     hidbatchrqd.ID = "hidbatchrqd" + CStr(CellI) + "_" + "0"
                                     hidbatchrqd.Value = dtItem.Rows(0).Item("MCC_BATCHRQD").ToString().Trim
-                                    cmthfrdrdId.Controls.Add(hidbatchrqd)
+                                    cmtHidden.Controls.Add(hidbatchrqd)
 
                                     hidsiccancel = New HtmlInputHidden()
                                     hidsiccancel.ID = "hidsiccancel" + CStr(CellI) + "_" + "0"
                                     hidsiccancel.Value = dtItem.Rows(0).Item("SIC_CANCEL").ToString().Trim
-                                    cmthfrdrdId.Controls.Add(hidsiccancel)
+                                    cmtHidden.Controls.Add(hidsiccancel)
 
                                     hidbarcode = New HtmlInputHidden()
                                     hidbarcode.ID = "hidbarcode" + CStr(CellI) + "_" + "0"
                                     hidbarcode.Value = dtItem.Rows(0).Item("PDN_BARCODE").ToString().Trim
-                                    cmthfrdrdId.Controls.Add(hidbarcode)
+                                    cmtHidden.Controls.Add(hidbarcode)
 
                                     hidsaleper = New HtmlInputHidden()
                                     hidsaleper.ID = "hidsaleper" + CStr(CellI) + "_" + "0"
                                     hidsaleper.Value = dtItem.Rows(0).Item("TXN_SALPER").ToString().Trim
-                                    cmthfrdrdId.Controls.Add(hidsaleper)
+                                    cmtHidden.Controls.Add(hidsaleper)
                                 End If
 
                                 ' Financial Year
                                 hidItemfy = New HtmlInputHidden()
                                 hidItemfy.ID = "hidfinyear" + CStr(CellI) + "_" + "0"
                                 hidItemfy.Value = newDr("INVCFIN_YEAR").ToString()
-                                cmthfrdrdId.Controls.Add(hidItemfy)
+                                cmtHidden.Controls.Add(hidItemfy)
 
                                 'itemCode
                                 hidItemcode = New HtmlInputHidden()
                                 hidItemcode.ID = "hiditcode" + CStr(CellI) + "_" + "0"
                                 hidItemcode.Value = primeryValue
-                                cmthfrdrdId.Controls.Add(hidItemcode)
+                                cmtHidden.Controls.Add(hidItemcode)
 
                                 'itemdescription
                                 hiditemdesc = New HtmlInputHidden()
                                 hiditemdesc.ID = "hiditemname" + CStr(CellI) + "_" + "0"
                                 hiditemdesc.Value = If(IsNothing(dtItem), "", dtItem.Rows(0).Item("ITC_DESC").ToString().Trim)
-                                cmthfrdrdId.Controls.Add(hiditemdesc)
+                                cmtHidden.Controls.Add(hiditemdesc)
 
                                 'docno
                                 hiditcdocno = New HtmlInputHidden()
                                 hiditcdocno.ID = "hiditcdocno" + CStr(CellI) + "_" + "0"
                                 hiditcdocno.Value = pur_type
-                                cmthfrdrdId.Controls.Add(hiditcdocno)
+                                cmtHidden.Controls.Add(hiditcdocno)
 
                                 hidsicslno = New HtmlInputHidden()
                                 hidsicslno.ID = "hidsicslno" + CStr(CellI) + "_" + "0"
                                 hidsicslno.Value = poItemno
-                                cmthfrdrdId.Controls.Add(hidsicslno)
+                                cmtHidden.Controls.Add(hidsicslno)
 
                                 hidItemmrp = New HtmlInputHidden()
                                 hidItemmrp.ID = "hiditemmrp" + CStr(CellI) + "_" + "0"
                                 hidItemmrp.Value = If(IsNothing(dtItem), "", Math.Round(dtItem.Rows(0).Item("ITN_MRP"), InveDecimal))
-                                cmthfrdrdId.Controls.Add(hidItemmrp)
+                                cmtHidden.Controls.Add(hidItemmrp)
 
                                 hiditddocdt = New HtmlInputHidden()
                                 hiditddocdt.ID = "hiditddocdt" + CStr(CellI) + "_" + "0"
                                 hiditddocdt.Value = itc_cslno
-                                cmthfrdrdId.Controls.Add(hiditddocdt)
+                                cmtHidden.Controls.Add(hiditddocdt)
 
                                 hidbatchno = New HtmlInputHidden()
                                 hidbatchno.ID = "hidbatchno" + CStr(CellI) + "_" + "0"
                                 hidbatchno.Value = batchNo
-                                cmthfrdrdId.Controls.Add(hidbatchno)
+                                cmtHidden.Controls.Add(hidbatchno)
 
                                 hidItembqty = New HtmlInputHidden()
                                 hidItembqty.ID = "hidqty" + CStr(CellI) + "_" + "0"
                                 hidItembqty.Value = Math.Round(newDr("INVNQTY"), QtyDecimal)
-                                cmthfrdrdId.Controls.Add(hidItembqty)
+                                cmtHidden.Controls.Add(hidItembqty)
 
                                 hidRefnum = New HtmlInputHidden()
                                 hidRefnum.ID = "hidrefnum" + CStr(CellI) + "_" + "0"
                                 hidRefnum.Value = newDr("INVNREF_NO").ToString()
-                                cmthfrdrdId.Controls.Add(hidRefnum)
+                                cmtHidden.Controls.Add(hidRefnum)
 
                                 hidItemdocType = New HtmlInputHidden()
                                 hidItemdocType.ID = "hiditcdoctype" + CStr(CellI) + "_" + "0"
                                 hidItemdocType.Value = docdate
-                                cmthfrdrdId.Controls.Add(hidItemdocType)
+                                cmtHidden.Controls.Add(hidItemdocType)
 
-                                cmedirow.Controls.Add(cmthfrdrdId)
+                                cmedirow.Controls.Add(cmtHidden)
                                 HTmlTabl.Controls.Add(cmedirow)
 
                                 CellI = CellI + 1
