@@ -250,9 +250,9 @@ Partial Class PharmacyStore_Stockmediware
         Dim res() As String
         Dim batchNo As String
         Dim newDr As DataRow
-        Dim primeryValue As String
+        Dim itemCode As String
         Dim poItemno As String
-        Dim docdate As String
+        Dim docType As String
         Dim cmedirow As TableRow
         Dim cmte, cmti, cmtb, cmte1, cmtd As TableCell
         Dim cmtHidden As TableCell
@@ -299,18 +299,18 @@ Partial Class PharmacyStore_Stockmediware
                             For Each newDr In dr
 
                                 cmedirow = New TableRow
-                                primeryValue = newDr("CMEDI_ITEMCODE").ToString()
+                                itemCode = newDr("CMEDI_ITEMCODE").ToString()
                                 res = newDr("CBATCH_NO").Split("$")
                                 batchNo = res(0)
-                                Dim isSale As String = res(1)
-                                Dim str2() As String = isSale.Split(",")
-                                poItemno = str2(0)
-                                docdate = str2(1)
-                                Dim pur_type As String = str2(2)
-                                Dim itc_cslno As String = str2(3)
+                                Dim purchaseKeys As String = res(1)
+                                Dim keys() As String = purchaseKeys.Split(",")
+                                poItemno = keys(0)
+                                docType = keys(1)
+                                Dim docNo As String = keys(2)
+                                Dim itc_cslno As String = keys(3)
 
                                 'item details
-                                dtItem = New Cylaza.Mediware.CAS.Domain.PharmacyStoreBLL().GetItemDetails(primeryValue, poItemno, docdate, pur_type, itc_cslno)
+                                dtItem = New Cylaza.Mediware.CAS.Domain.PharmacyStoreBLL().GetItemDetails(itemCode, poItemno, docType, docNo, itc_cslno)
 
                                 'SlNo
                                 cmte = New TableCell
@@ -498,7 +498,7 @@ Partial Class PharmacyStore_Stockmediware
                                 'itemCode
                                 hidItemcode = New HtmlInputHidden()
                                 hidItemcode.ID = "hiditcode" + CStr(CellI) + "_" + "0"
-                                hidItemcode.Value = primeryValue
+                                hidItemcode.Value = itemCode
                                 cmtHidden.Controls.Add(hidItemcode)
 
                                 'itemdescription
@@ -510,7 +510,7 @@ Partial Class PharmacyStore_Stockmediware
                                 'docno
                                 hiditcdocno = New HtmlInputHidden()
                                 hiditcdocno.ID = "hiditcdocno" + CStr(CellI) + "_" + "0"
-                                hiditcdocno.Value = pur_type
+                                hiditcdocno.Value = docNo
                                 cmtHidden.Controls.Add(hiditcdocno)
 
                                 hidsicslno = New HtmlInputHidden()
@@ -545,7 +545,7 @@ Partial Class PharmacyStore_Stockmediware
 
                                 hidItemdocType = New HtmlInputHidden()
                                 hidItemdocType.ID = "hiditcdoctype" + CStr(CellI) + "_" + "0"
-                                hidItemdocType.Value = docdate
+                                hidItemdocType.Value = docType
                                 cmtHidden.Controls.Add(hidItemdocType)
 
                                 cmedirow.Controls.Add(cmtHidden)
