@@ -121,34 +121,34 @@ Partial Class PharmacyStore_Stockmediware
     End Sub
 
     Protected Sub btndummy_ServerClick(sender As Object, e As EventArgs) Handles btndummy.ServerClick
-        Dim SlNo As String = ""
+        Dim finYears As String = ""
         Dim refNo As String = ""
-        Dim ADecimalval As String = ""
+        Dim retValues As String = ""
         Dim sTrim As Char() = {","c}
         For i = 0 To rptReturns.Items.Count - 1 Step 1
             With rptReturns
                 If CType((.Items(i).FindControl("chkItems")), HtmlInputCheckBox).Checked Then
-                    SlNo += "'" + (CType((.Items(i).FindControl("hidSlno")), HtmlInputHidden)).Value + "',"
+                    finYears += "'" + (CType((.Items(i).FindControl("hidSlno")), HtmlInputHidden)).Value + "',"
                     refNo += "'" + (CType((.Items(i).FindControl("hidrefno")), HtmlInputHidden)).Value + "',"
-                    ADecimalval += "'" + (CType((.Items(i).FindControl("hidADecimalval")), HtmlInputHidden)).Value + "',"
+                    retValues += "'" + (CType((.Items(i).FindControl("hidADecimalval")), HtmlInputHidden)).Value + "',"
                 End If
             End With
         Next
-        SlNo = SlNo.TrimEnd(sTrim)
+        finYears = finYears.TrimEnd(sTrim)
         refNo = refNo.TrimEnd(sTrim)
-        ADecimalval = ADecimalval.TrimEnd(sTrim)
-        hidADecimalval.Value = ADecimalval
-        hidSlno.Value = SlNo
+        retValues = retValues.TrimEnd(sTrim)
+        hidADecimalval.Value = retValues
+        hidSlno.Value = finYears
         hidrefno.Value = refNo
-        LoadDetails(SlNo, refNo)
+        LoadDetails(finYears, refNo)
 
     End Sub
-    Private Sub LoadDetails(Optional ByVal SlNo As String = "", Optional ByVal refno As String = "")
+    Private Sub LoadDetails(Optional ByVal finYears As String = "", Optional ByVal refno As String = "")
         LoadDiv.Visible = True
 
         Dim DtData As DataTable
-        If SlNo <> "" Then
-            DtData = New Cylaza.Mediware.CAS.Domain.PharmacyStoreBLL().GetStockReturnDetails(QuoteSqlList(SlNo), QuoteSqlList(refno))
+        If finYears <> "" Then
+            DtData = New Cylaza.Mediware.CAS.Domain.PharmacyStoreBLL().GetStockReturnDetails(QuoteSqlList(finYears), QuoteSqlList(refno))
             If Not IsNothing(DtData) Then
                 DrawDetails(DtData)
             End If
@@ -572,7 +572,6 @@ Partial Class PharmacyStore_Stockmediware
 
         Dim tprice As Double = 0
         Dim finyear As String = ""
-        Dim slno As String = ""
         Dim refnum As String = ""
         Dim totvalue1 As String = ""
 
@@ -592,14 +591,14 @@ Partial Class PharmacyStore_Stockmediware
                     Dim retDet As New Cylaza.Mediware.CAS.Core.StoreReturnMedMasterDTO
                     Dim cnt As Integer = 0
                     If checkbox1.Checked Then
-                        slno = "'" + (CType((rptReturns.Items(i).FindControl("hidSlno")), HtmlInputHidden)).Value + "'"
+                        finyear = "'" + (CType((rptReturns.Items(i).FindControl("hidSlno")), HtmlInputHidden)).Value + "'"
                         refnum = " " + (CType((rptReturns.Items(i).FindControl("hidrefno")), HtmlInputHidden)).Value + ""
                         totvalue1 = "'" + (CType((rptReturns.Items(i).FindControl("hidADecimalval")), HtmlInputHidden)).Value + "'"
                     End If
 
                     With retDet
                         .refnum = refnum
-                        .finyear = slno
+                        .finyear = finyear
                         .Totamount = totvalue1
                         .OuCode = outletcode
                         .RetBy = "CMS"
