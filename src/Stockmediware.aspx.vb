@@ -51,7 +51,7 @@ Partial Class PharmacyStore_Stockmediware
             LoadDetails(hidSlno.Value, hidrefno.Value)
 
             'Checking  application setting
-            CheckPraram()
+            CheckParam()
 
             _genFn.RunScript(Me, "$('#divReturnList').hide();", True)
 
@@ -61,7 +61,7 @@ Partial Class PharmacyStore_Stockmediware
 
     End Sub
 
-    Public Sub CheckPraram()
+    Public Sub CheckParam()
         Dim CentralStoreReturn As String = ""
         CentralStoreReturn = If(New SettingsBLL().GetHospitalSettings().CentralStore = True, "Y", "N")
         If CentralStoreReturn = "Y" Then
@@ -110,7 +110,7 @@ Partial Class PharmacyStore_Stockmediware
                                 "Exception Source : " + ex.Source + "", Nothing, "", "")
             _genFn.RunScript(Me, "ShowError('Error','Failed to load List !');", True)
         End Try
-        CheckPraram()
+        CheckParam()
 
     End Sub
 
@@ -653,8 +653,8 @@ Partial Class PharmacyStore_Stockmediware
 
                                             .PurType = CType(tblData.FindControl("hiditem_purtype" + CStr(cnt) + "_" + "0"), HtmlInputHidden).Value
                                             .Mrp = Val(CType(tblData.FindControl("hiditemmrp" + CStr(cnt) + "_" + "0"), HtmlInputHidden).Value)
-                                            .ActMarp = Val(CType(tblData.FindControl("hiditem_actualmrp" + CStr(cnt) + "_" + "0"), HtmlInputHidden).Value)
-                                            .OrginalMrp = Val(CType(tblData.FindControl("hiditem_orginalmrp" + CStr(cnt) + "_" + "0"), HtmlInputHidden).Value)
+                                            .ActualMrp = Val(CType(tblData.FindControl("hiditem_actualmrp" + CStr(cnt) + "_" + "0"), HtmlInputHidden).Value)
+                                            .OriginalMrp = Val(CType(tblData.FindControl("hiditem_orginalmrp" + CStr(cnt) + "_" + "0"), HtmlInputHidden).Value)
                                             .MrpType = CType(tblData.FindControl("hiditemrptype" + CStr(cnt) + "_" + "0"), HtmlInputHidden).Value
 
                                             .StripQty = Val(CType(tblData.FindControl("hiditm_strip" + CStr(cnt) + "_" + "0"), HtmlInputHidden).Value)

@@ -29,8 +29,8 @@ Namespace Cylaza.Mediware.CAS.Core
         Public Property PRate As Decimal
         Public Property Amount As Decimal
         Public Property Mrp As Decimal
-        Public Property ActMarp As Decimal
-        Public Property OrginalMrp As Decimal
+        Public Property ActualMrp As Decimal
+        Public Property OriginalMrp As Decimal
         Public Property MrpType As String
         Public Property ExpDate As Date
         Public Property DocNo As String

@@ -64,7 +64,7 @@ Namespace Cylaza.Mediware.CAS.Domain
                             Insert(con, tx, "STORE_RETURN_DET", "ST_CODE, SMN_NO, INVCFIN_YEAR, INVNREF_NO, ITC_CODE, BATCH_NO, QTY, PRATE, AMOUNT, MRP," +
                                    " ACTUAL_MRP, ORIGINAL_MRP, MRP_TYPE, EXPIRY_DATE, DOC_TYPE, DOC_NO, DOC_DATE, SIC_SLNO, ITC_SLNO, PUR_TYPE, SU_CODE," +
                                    " TX_CODE, TXN_SALPER, BARCODE, PACK_QTY, STRIP_QTY, STOCKABLE, BATCH_RQD, SIC_CANCEL", mst.StCode, mst.SmNo, finYear, refNo,
-                                   det.ItCode, det.Batchno, det.Qty, det.PRate, det.Amount, det.Mrp, det.ActMarp, det.OrginalMrp, det.MrpType, det.ExpDate,
+                                   det.ItCode, det.Batchno, det.Qty, det.PRate, det.Amount, det.Mrp, det.ActualMrp, det.OriginalMrp, det.MrpType, det.ExpDate,
                                    det.DocType, det.DocNo, det.DocDate, det.SicSlno, det.ItcSlno, det.PurType, det.SuCode, det.TaxCode, det.TaxSalPer,
                                    det.Barcode, det.PackQty, det.StripQty, det.Stockable, det.BatchRqd, det.Smccancel)
                         Next
