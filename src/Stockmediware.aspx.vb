@@ -590,11 +590,9 @@ Partial Class PharmacyStore_Stockmediware
                 If checkbox1.Checked Then
                     Dim retDet As New Cylaza.Mediware.CAS.Core.StoreReturnMedMasterDTO
                     Dim cnt As Integer = 0
-                    If checkbox1.Checked Then
-                        finyear = "'" + (CType((rptReturns.Items(i).FindControl("hidSlno")), HtmlInputHidden)).Value + "'"
-                        refnum = " " + (CType((rptReturns.Items(i).FindControl("hidrefno")), HtmlInputHidden)).Value + ""
-                        totvalue1 = "'" + (CType((rptReturns.Items(i).FindControl("hidADecimalval")), HtmlInputHidden)).Value + "'"
-                    End If
+                    finyear = "'" + (CType((rptReturns.Items(i).FindControl("hidSlno")), HtmlInputHidden)).Value + "'"
+                    refnum = " " + (CType((rptReturns.Items(i).FindControl("hidrefno")), HtmlInputHidden)).Value + ""
+                    totvalue1 = "'" + (CType((rptReturns.Items(i).FindControl("hidADecimalval")), HtmlInputHidden)).Value + "'"
 
                     With retDet
                         .refnum = refnum
